@@ -17,8 +17,9 @@ Public Class ClsConnSQL
             Using cmd As New SqlCommand(ProcName, con)
                 cmd.CommandType = CommandType.StoredProcedure
                 If Values IsNot Nothing Then
+                    ' Unnamed parameters bind to the procedure's parameters by position.
                     For i As Integer = 0 To Values.Length - 1
-                        cmd.Parameters.AddWithValue("@p" & i, If(Values(i), DBNull.Value))
+                        cmd.Parameters.AddWithValue("", If(Values(i), DBNull.Value))
                     Next
                 End If
                 Using da As New SqlDataAdapter(cmd)
