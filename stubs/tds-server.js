@@ -129,13 +129,13 @@ async function callProcedure(database, rpc) {
 
 function send(socket, payload) {
   const size = 4096 - 8;
-  for (let at = 0, id = 1; at < payload.length || at === 0; at += size, id++) {
+  for (let at = 0, id = 1; ; at += size, id++) {
     const part = payload.subarray(at, at + size);
     const last = at + size >= payload.length;
     const header = Buffer.from([0x04, last ? 1 : 0, 0, 0, 0, 0, id & 0xff, 0]);
     header.writeUInt16BE(part.length + 8, 2);
     socket.write(Buffer.concat([header, part]));
-    if (last) break;
+    if (last) return;
   }
 }
 
