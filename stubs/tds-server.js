@@ -93,7 +93,7 @@ function readValue(buf, at) {
     const len = buf[at + 1];
     at += 2;
     if (len === 0) return [null, at];
-    return [Number(buf.readIntLE(at, Math.min(len, 6))), at + len];
+    return [len === 8 ? Number(buf.readBigInt64LE(at)) : buf.readIntLE(at, len), at + len];
   }
   throw new Error(`parameter type 0x${type.toString(16)} is not supported by the stand-in`);
 }
