@@ -14,6 +14,9 @@ Public Class BridRujukanTests
     Implements IDisposable
 
     Private Const Known As String = "0112R0340125B000123"
+    Private Const Unknown As String = "0112R0340125B999999"
+    ' Code 200, but the referral has no participant.
+    Private Const NoParticipant As String = "0112R0340125B000789"
     Private ReadOnly folder As String = ConfigurationManager.AppSettings("PATHFILE")
     Private ReadOnly form As New FrmBr
 
@@ -50,10 +53,18 @@ Public Class BridRujukanTests
     End Sub
 
     <Fact>
-    Public Sub UnknownReferralIsReportedAndRequestKept()
-        Assert.Equal("201^Data rujukan 0112R0340125B999999 tidak ditemukan", LookUp("0112R0340125B999999"))
+    Public Sub UnknownReferralIsWrittenWithEmptyFieldsAndRequestRemoved()
+        File.WriteAllText(folder & "SEP_RUJUKAN.txt", Unknown)
+        form.LoadData()
+        Assert.Equal("201^Data rujukan 0112R0340125B999999 tidak ditemukan" & New String("^"c, 39), File.ReadAllText(folder & "SEP_HASILCARI.txt").TrimEnd())
+        Assert.False(File.Exists(folder & "SEP_RUJUKAN.txt"))
+        Assert.False(File.Exists(folder & "SEP_RESPONSE.txt"))
+    End Sub
+
+    <Fact>
+    Public Sub ReplyThatCannotBeReadIsReportedAsFailure()
+        Assert.StartsWith("...^", LookUp(NoParticipant))
         Assert.False(File.Exists(folder & "SEP_HASILCARI.txt"))
-        Assert.True(File.Exists(folder & "SEP_RUJUKAN.txt"))
     End Sub
 
     <Fact>
@@ -73,6 +84,10 @@ Public Class BridRujukanTests
         Finally
             Db.Query("UPDATE simrs.sep_param SET nama = 'SEP_URLCARIRUJ' WHERE nama = 'SEP_URLCARIRUJ_OFF'")
         End Try
+        ' The code of an earlier tick's reply must not stand in for the failure below.
+        File.WriteAllText(folder & "SEP_RUJUKAN.txt", Unknown)
+        form.LoadData()
+        File.Delete(folder & "SEP_HASILCARI.txt")
         Try
             ' Nothing listens on the discard port.
             Db.Query("UPDATE simrs.sep_param SET url = ?p0 WHERE nama = 'SEP_URLCARIRUJ'", New UriBuilder(url) With {.Port = 9}.Uri.ToString())
@@ -84,14 +99,14 @@ Public Class BridRujukanTests
     End Sub
 
     <Fact>
-    Public Sub DecryptWithWrongKeyGivesNothing()
+    Public Sub DecryptWithWrongKeyThrows()
         Dim hash = SHA256.Create().ComputeHash(Encoding.UTF8.GetBytes("21095rsT3stK3y1700000000"))
         Dim aes = System.Security.Cryptography.Aes.Create()
         Dim plain = Encoding.UTF8.GetBytes("isi rujukan")
         Dim cipher = Convert.ToBase64String(aes.CreateEncryptor(hash, hash.Take(16).ToArray()).TransformFinalBlock(plain, 0, plain.Length))
 
         Assert.Equal("isi rujukan", form.Decrypt("21095rsT3stK3y1700000000", cipher))
-        Assert.Null(form.Decrypt("21095rsT3stK3y1700000001", cipher))
+        Assert.ThrowsAny(Of CryptographicException)(Function() form.Decrypt("21095rsT3stK3y1700000001", cipher))
     End Sub
 
     Private Shared Function RunOneShot(ByVal requestNumber As String) As String
@@ -116,6 +131,13 @@ Public Class BridRujukanTests
         Assert.Equal(Known, fields(5))
         Assert.Equal("RINA ANGGRAINI", fields(21))
         Assert.Equal("2025-01-13", fields(40))
+    End Sub
+
+    <Fact>
+    Public Sub OneShotReportsReplyThatCannotBeRead()
+        Dim work = RunOneShot(NoParticipant)
+        Assert.StartsWith("...^", File.ReadAllText(Path.Combine(work, "D:\xampp\htdocs\dorsadex\api\SEP_RESPONSE.txt")))
+        Assert.False(File.Exists(Path.Combine(work, "D:\SEP_HASILCARI.txt")))
     End Sub
 
     <Fact>

@@ -46,6 +46,9 @@ Public Class FrmBr
             ' Every return path below turns the timer back on. Without that, polling stops for
             ' good.
             Timer1.Enabled = False
+            ' A code from an earlier tick must not stand in for this tick's failure.
+            ServerCode = ""
+            ServerMessage = ""
             If (File.Exists(path + "SEP_RUJUKAN.txt")) Then
                 Try
                     ' If the file cannot be read yet, for example while another program is still
@@ -139,21 +142,23 @@ Public Class FrmBr
             ServerCode = json("metaData")("code")
             Dim HasilEncr As String = json("response")
 
-            ' The decryption key string is cons id, secret key and timestamp joined with no
-            ' separator, in that order. The timestamp must be the exact string sent in the header,
-            ' so a reply can only be decrypted with its own request's timestamp. For example,
-            ' "123", "k" and "456" give "123k456".
-            Dim Key2 As String = ConsID & key & TimeStamp
-            Dim HasilDeclear As String = Decrypt(Key2, HasilEncr)
+            ' Only a "200" reply carries an encrypted response to decrypt and parse. If any of
+            ' those steps throws, the failure goes to SEP_RESPONSE.txt.
+            Dim HasilFIX As JObject = Nothing
+            If ServerCode = "200" Then
+                ' The decryption key string is cons id, secret key and timestamp joined with no
+                ' separator, in that order. The timestamp must be the exact string sent in the
+                ' header, so a reply can only be decrypted with its own request's timestamp. For
+                ' example, "123", "k" and "456" give "123k456".
+                Dim Key2 As String = ConsID & key & TimeStamp
+                Dim HasilDeclear As String = Decrypt(Key2, HasilEncr)
 
-            ' The plain text is LZ-string data in the URI-safe encoding, so it must be decrypted
-            ' first and decompressed second.
-            Dim HasilDecompress = LZString.DecompressFromEncodedURIComponent(HasilDeclear)
+                ' The plain text is LZ-string data in the URI-safe encoding, so it must be
+                ' decrypted first and decompressed second.
+                Dim HasilDecompress = LZString.DecompressFromEncodedURIComponent(HasilDeclear)
 
-            ' This parse runs before the code check, so a reply that is not "200" still goes
-            ' through decryption and parsing. If any of those steps throws, only code^message goes
-            ' to SEP_RESPONSE.txt.
-            Dim HasilFIX As JObject = JObject.Parse(HasilDecompress.ToString)
+                HasilFIX = JObject.Parse(HasilDecompress.ToString)
+            End If
 
             Dim rujukan_diagnosa_kode As String
             Dim rujukan_diagnosa_nama As String
@@ -351,9 +356,9 @@ Public Class FrmBr
 
             Dim input(0) As String
 
-            ' VB treats Nothing as equal to "" here. An empty code means the service never
-            ' answered, so the exception text and a hint stand in for the message.
-            If ServerCode = "" Then
+            ' An empty code means the service never answered; after a "200" the reply could not
+            ' be read. Either way the exception text and a hint stand in for the message.
+            If ServerCode = "" OrElse ServerCode = "200" Then
                 ServerCode = "..."
                 ServerMessage = ex.Message.ToString & vbNewLine & "Pastikan Anda Terhubung Dengan Internet dan Pastikan Anda Memasukkan Nomor Kartu Dengan Benar"
                 input(0) = ServerCode & "^" & ServerMessage
@@ -387,8 +392,8 @@ Public Class FrmBr
     End Sub
 
     ''' <summary>
-    ''' A wrong key, bad padding or a missing "response" value returns Nothing instead of throwing.
-    ''' A Base64 FormatException is not caught here and reaches the handler in LoadData.
+    ''' A wrong key, bad padding, a missing "response" value or text that is not Base64 throws, and
+    ''' the exception reaches the handler in LoadData.
     ''' </summary>
     Public Function Decrypt(ByVal key As String, ByVal data As String) As String
         Dim result As String = Nothing
@@ -397,9 +402,9 @@ Public Class FrmBr
         Try
             result = DecryptStringFromBytes_Aes(data, KeyHash(0), KeyHash(1))
         Catch ce As CryptographicException
-
+            Throw
         Catch ae As ArgumentNullException
-
+            Throw
         End Try
         Return result
     End Function

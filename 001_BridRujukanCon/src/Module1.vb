@@ -37,7 +37,9 @@ Module Module1
                     sJson = sReadJSON.ReadToEnd
                     sReadJSON.Close()
                 Catch exp As Exception
-                    sReadJSON.Close()
+                    If sReadJSON IsNot Nothing Then
+                        sReadJSON.Close()
+                    End If
                     Throw exp
                 End Try
             Else
@@ -300,8 +302,9 @@ Module Module1
             Dim vRegEr(0) As String
             ' In VB a Nothing string equals "", so this branch covers every failure before
             ' metaData was read. That includes the file read, the database call, the HTTP request
-            ' and JSON parsing. "..." stands in for the missing server code.
-            If ServerCode = "" Then
+            ' and JSON parsing. After a "200" it covers a response that could not be read. "..."
+            ' stands in for the server code.
+            If ServerCode = "" OrElse ServerCode = "200" Then
                 ServerCode = "..."
                 ServerMessage = ex.Message.ToString & vbCrLf & "Pastikan Anda Terhubung Dengan Internet dan Pastikan Anda Memasukkan Nomor Kartu Dengan Benar"
                 vRegEr(0) = ServerCode & "^" & ServerMessage
