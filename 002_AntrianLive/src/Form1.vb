@@ -81,6 +81,8 @@ Public Class Form1
 
                 MyConMy = New MySqlConnection(strConMy)
                 MyConMy.Open()
+                ' One transaction, so a pass that fails partway leaves the old rows in place.
+                Dim trans As MySqlTransaction = MyConMy.BeginTransaction()
                 'buang data lama
                 strSql = "delete from status"
                 objCommandMy = New MySqlCommand(strSql, MyConMy)
@@ -98,6 +100,7 @@ Public Class Form1
                     Next
                     objCommandMy.ExecuteNonQuery()
                 Next
+                trans.Commit()
                 MyConMy.Close()
                 MyConMy.Dispose()
                 MyConMy = Nothing
@@ -105,6 +108,10 @@ Public Class Form1
             T1.Enabled = True
 
         Catch ex As Exception
+            ' Closing rolls back an unfinished pass and hands the connection back.
+            If MyConMy IsNot Nothing Then
+                MyConMy.Close()
+            End If
             MsgBox(ex.Message)
             T1.Enabled = True
         End Try
