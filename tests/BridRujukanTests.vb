@@ -30,16 +30,20 @@ Public Class BridRujukanTests
         form.Dispose()
     End Sub
 
-    Private Function LookUp(ByVal number As String) As String
+    ' Writes the request file and runs one tick.
+    Private Sub Request(ByVal number As String)
         File.WriteAllText(folder & "SEP_RUJUKAN.txt", number)
         form.LoadData()
+    End Sub
+
+    Private Function LookUp(ByVal number As String) As String
+        Request(number)
         Return File.ReadAllText(folder & "SEP_RESPONSE.txt").TrimEnd()
     End Function
 
     <Fact>
     Public Sub KnownReferralIsWrittenAndRequestRemoved()
-        File.WriteAllText(folder & "SEP_RUJUKAN.txt", Known)
-        form.LoadData()
+        Request(Known)
 
         Dim fields = File.ReadAllText(folder & "SEP_HASILCARI.txt").TrimEnd().Split("^"c)
         Assert.Equal(41, fields.Length)
@@ -54,8 +58,7 @@ Public Class BridRujukanTests
 
     <Fact>
     Public Sub UnknownReferralIsWrittenWithEmptyFieldsAndRequestRemoved()
-        File.WriteAllText(folder & "SEP_RUJUKAN.txt", Unknown)
-        form.LoadData()
+        Request(Unknown)
         Assert.Equal("201^Data rujukan 0112R0340125B999999 tidak ditemukan" & New String("^"c, 39), File.ReadAllText(folder & "SEP_HASILCARI.txt").TrimEnd())
         Assert.False(File.Exists(folder & "SEP_RUJUKAN.txt"))
         Assert.False(File.Exists(folder & "SEP_RESPONSE.txt"))
@@ -85,8 +88,7 @@ Public Class BridRujukanTests
             Db.Query("UPDATE simrs.sep_param SET nama = 'SEP_URLCARIRUJ' WHERE nama = 'SEP_URLCARIRUJ_OFF'")
         End Try
         ' The code of an earlier tick's reply must not stand in for the failure below.
-        File.WriteAllText(folder & "SEP_RUJUKAN.txt", Unknown)
-        form.LoadData()
+        Request(Unknown)
         File.Delete(folder & "SEP_HASILCARI.txt")
         Try
             ' Nothing listens on the discard port.
