@@ -24,13 +24,13 @@ Public Class FrmBr
     ''' The file is deleted first, so it only ever holds the latest message.
     ''' </summary>
     Public Sub BuatLog(ByVal isi As String)
-        Dim input As String = path + "SEP_RESPONSE.txt"
+        Dim logPath As String = path + "SEP_RESPONSE.txt"
 
-        If File.Exists(input) Then
-            File.Delete(input)
+        If File.Exists(logPath) Then
+            File.Delete(logPath)
         End If
         Dim SW As StreamWriter
-        SW = New StreamWriter(input, True)
+        SW = New StreamWriter(logPath, True)
         SW.WriteLine(isi)
         SW.Close()
     End Sub
@@ -38,8 +38,7 @@ Public Class FrmBr
     Public Sub LoadData()
         Dim objReader As StreamReader = Nothing
         Try
-            Dim readText As String
-            Dim cabas As ClsConn.ClsConnSQL
+            Dim objConn As ClsConn.ClsConnSQL
 
             Dim NoSEP As String
 
@@ -54,7 +53,7 @@ Public Class FrmBr
                     ' If the file cannot be read yet, for example while another program is still
                     ' writing it, this tick is skipped and the next one retries.
                     objReader = New StreamReader(path + "SEP_RUJUKAN.txt")
-                    readText = objReader.ReadToEnd()
+                    NoSEP = objReader.ReadToEnd()
                     objReader.Close()
                 Catch ex As Exception
                     If objReader IsNot Nothing Then
@@ -68,33 +67,26 @@ Public Class FrmBr
                 Return
             End If
 
-            cabas = New ClsConn.ClsConnSQL
-            ' The file text is used as-is as the last URL segment, and nothing trims it. The file
-            ' must hold the number alone, with no trailing newline.
-            NoSEP = readText
-
-            Dim cekkoneksidll As String
+            objConn = New ClsConn.ClsConnSQL
             Dim ConsID As String
             Dim TimeStamp As String
             Dim key As String
-            Dim XSignature As String
-            Dim Uri As String
             Dim UrlServices As String
             Dim UserKey As String
-            Dim ds As New DataSet
+            Dim ds As DataSet
 
             ' The procedure returns four result sets, each read from its first cell: cons id,
             ' secret key, base URL and user key. Only the first set's row count is checked, so the
             ' other three must each have a row.
-            ds = cabas.Spd_Gen("spd_CekDataSEP_TEMPPARAM", "SEP_URLCARIRUJ")
+            ds = objConn.Spd_Gen("spd_CekDataSEP_TEMPPARAM", "SEP_URLCARIRUJ")
 
             If ds.Tables(0).Rows.Count <> 0 Then
-                cekkoneksidll = GetFieldString(ds.Tables(0).Rows(0)(0))
+                ConsID = GetFieldString(ds.Tables(0).Rows(0)(0))
                 key = GetFieldString(ds.Tables(1).Rows(0)(0))
                 UrlServices = GetFieldString(ds.Tables(2).Rows(0)(0))
                 UserKey = GetFieldString(ds.Tables(3).Rows(0)(0))
             Else
-                cekkoneksidll = ""
+                ConsID = ""
                 key = ""
                 UrlServices = ""
                 UserKey = ""
@@ -114,29 +106,26 @@ Public Class FrmBr
             Dim hmac As New HMACSHA256(Encoding.UTF8.GetBytes(key))
             ' The message signed is cons id, "&", then the timestamp, for example "123&456". It is
             ' signed with HMAC-SHA256 under the secret key and sent in Base64.
-            hashmessage = hmac.ComputeHash(Encoding.UTF8.GetBytes(cekkoneksidll & "&" & Timestampnow.ToString))
+            hashmessage = hmac.ComputeHash(Encoding.UTF8.GetBytes(ConsID & "&" & Timestampnow.ToString))
 
             Dim signature As String = Convert.ToBase64String(hashmessage)
 
-            ConsID = cekkoneksidll
             TimeStamp = Timestampnow.ToString
-            XSignature = signature
 
-            Uri = NoSEP
-            ' The base URL is trimmed and the number is appended after "/". For example, base X
-            ' and number 123 give X/123.
-            Dim url As String = String.Format(Trim(UrlServices) & "/{0}", Uri)
+            ' The base URL is trimmed and the file text is appended after "/" as-is, so the file must
+            ' hold the number alone, with no trailing newline. For example, base X and number 123
+            ' give X/123.
+            Dim url As String = String.Format(Trim(UrlServices) & "/{0}", NoSEP)
 
             Dim client As New WebClient()
             client.Headers.Set("X-cons-id", ConsID)
             client.Headers.Set("X-timestamp", TimeStamp)
-            client.Headers.Set("X-signature", XSignature)
+            client.Headers.Set("X-signature", signature)
             client.Headers.Set("user_key", UserKey)
             ' Non-success HTTP statuses throw WebException, which the outer handler logs.
             Dim ResponseServer As String = client.DownloadString(New Uri(url))
 
-            Dim json As JObject = JObject.Parse(ResponseServer.ToString())
-            Dim PesanServer As String = ResponseServer.ToString
+            Dim json As JObject = JObject.Parse(ResponseServer)
             ServerMessage = json("metaData")("message")
             ' The code is compared as a string against "200".
             ServerCode = json("metaData")("code")
@@ -157,7 +146,7 @@ Public Class FrmBr
                 ' decrypted first and decompressed second.
                 Dim HasilDecompress = LZString.DecompressFromEncodedURIComponent(HasilDeclear)
 
-                HasilFIX = JObject.Parse(HasilDecompress.ToString)
+                HasilFIX = JObject.Parse(HasilDecompress)
             End If
 
             Dim rujukan_diagnosa_kode As String
@@ -284,7 +273,7 @@ Public Class FrmBr
                 rujukan_peserta_umur_umurSekarang = ""
             End If
 
-            Dim input0(0) As String
+            Dim resultLine As String
             Dim txtPath As String = path + "SEP_HASILCARI.txt"
             ' The file is deleted before it is opened with append, so it always holds only this
             ' one line.
@@ -295,7 +284,7 @@ Public Class FrmBr
             ' The line holds 41 fields joined by "^": code, message, then 39 referral fields.
             ' Fields have no names in the file, only positions, so adding, removing or reordering
             ' one, or a "^" inside a value, shifts every later field.
-            input0(0) =
+            resultLine =
                 ServerCode & "^" &
                 ServerMessage & "^" &
                 rujukan_diagnosa_kode & "^" &
@@ -339,34 +328,34 @@ Public Class FrmBr
                 rujukan_tglKunjungan
 
             Dim objWriter = New StreamWriter(txtPath, True)
-            objWriter.WriteLine(input0(0))
+            objWriter.WriteLine(resultLine)
             objWriter.Close()
 
             ' The request file is deleted only after the result is written. On any exception it
             ' stays, and the next tick retries the same number.
-            Dim input1 As String = path + "SEP_RUJUKAN.txt"
+            Dim requestPath As String = path + "SEP_RUJUKAN.txt"
 
-            If File.Exists(input1) Then
-                File.Delete(input1)
+            If File.Exists(requestPath) Then
+                File.Delete(requestPath)
             End If
 
             Timer1.Enabled = True
 
         Catch ex As Exception
 
-            Dim input(0) As String
+            Dim logLine As String
 
             ' An empty code means the service never answered; after a "200" the reply could not
             ' be read. Either way the exception text and a hint stand in for the message.
             If ServerCode = "" OrElse ServerCode = "200" Then
                 ServerCode = "..."
-                ServerMessage = ex.Message.ToString & vbNewLine & "Pastikan Anda Terhubung Dengan Internet dan Pastikan Anda Memasukkan Nomor Kartu Dengan Benar"
-                input(0) = ServerCode & "^" & ServerMessage
+                ServerMessage = ex.Message & vbNewLine & "Pastikan Anda Terhubung Dengan Internet dan Pastikan Anda Memasukkan Nomor Kartu Dengan Benar"
+                logLine = ServerCode & "^" & ServerMessage
             Else
-                input(0) = ServerCode & "^" & ServerMessage
+                logLine = ServerCode & "^" & ServerMessage
             End If
             ' Failures go to SEP_RESPONSE.txt as code^message. SEP_HASILCARI.txt is not written.
-            BuatLog(input(0))
+            BuatLog(logLine)
             Timer1.Enabled = True
         End Try
 
@@ -396,17 +385,9 @@ Public Class FrmBr
     ''' the exception reaches the handler in LoadData.
     ''' </summary>
     Public Function Decrypt(ByVal key As String, ByVal data As String) As String
-        Dim result As String = Nothing
         Dim KeyHash As Byte()() = GetHashKeys(key)
 
-        Try
-            result = DecryptStringFromBytes_Aes(data, KeyHash(0), KeyHash(1))
-        Catch ce As CryptographicException
-            Throw
-        Catch ae As ArgumentNullException
-            Throw
-        End Try
-        Return result
+        Return DecryptStringFromBytes_Aes(data, KeyHash(0), KeyHash(1))
     End Function
 
     Private Function DecryptStringFromBytes_Aes(ByVal cipherTextString As String, ByVal [Key] As Byte(), ByVal IV As Byte()) As String
