@@ -8,7 +8,6 @@ Module Module1
     Dim ServerMessage As String
     Dim ServerCode As String
     Public Sub BuatLog(ByVal isi As String)
-        Dim pesan As String
         Dim filePath As String
         filePath = "D:\xampp\htdocs\dorsadex\api\SEP_RESPONSE.txt"
         ' Deleting first means the log holds only the latest message, never a history.
@@ -17,8 +16,7 @@ Module Module1
         End If
 
         Dim objWriter As New System.IO.StreamWriter(filePath, True)
-        pesan = isi
-        objWriter.WriteLine(pesan)
+        objWriter.WriteLine(isi)
         objWriter.Close()
     End Sub
     ''' <summary>
@@ -28,17 +26,17 @@ Module Module1
     ''' </summary>
     Public Sub LoadData()
         Try
-            Dim sReadJSON As StreamReader = Nothing
-            Dim sJson As String
+            Dim objReader As StreamReader = Nothing
+            Dim sRujukn As String
 
             If File.Exists("D:\xampp\htdocs\dorsadex\api\SEP_RUJUKAN.txt") Then
                 Try
-                    sReadJSON = New StreamReader("D:\xampp\htdocs\dorsadex\api\SEP_RUJUKAN.txt")
-                    sJson = sReadJSON.ReadToEnd
-                    sReadJSON.Close()
+                    objReader = New StreamReader("D:\xampp\htdocs\dorsadex\api\SEP_RUJUKAN.txt")
+                    sRujukn = objReader.ReadToEnd
+                    objReader.Close()
                 Catch exp As Exception
-                    If sReadJSON IsNot Nothing Then
-                        sReadJSON.Close()
+                    If objReader IsNot Nothing Then
+                        objReader.Close()
                     End If
                     Throw exp
                 End Try
@@ -54,23 +52,18 @@ Module Module1
             Dim objCek As New ClsConn.ClsConnSQL
             Dim sCpc As String
             Dim sUrlCariRuj As String
-            Dim sPrvId As String
-            Dim sRujukn As String
-            ' The whole file text becomes the last URL segment, including any trailing line break.
-            sRujukn = sJson
-            Dim Args1(0) As Object
-            Args1(0) = "SEP_URLCARIRUJ"
-            Dim oData1 As New DataSet
-            oData1 = objCek.Spd_Gen("spd_CekDataSEP_TEMPPARAM", Args1)
+            Dim sSecretKey As String
+            Dim oData1 As DataSet
+            oData1 = objCek.Spd_Gen("spd_CekDataSEP_TEMPPARAM", "SEP_URLCARIRUJ")
             ' Only table 0 is checked for rows. An empty table 1 or 2 throws, and the outer Catch
             ' logs it.
             If oData1.Tables(0).Rows.Count <> 0 Then
                 sCpc = GetFieldString(oData1.Tables(0).Rows(0)(0))
-                sPrvId = GetFieldString(oData1.Tables(1).Rows(0)(0))
+                sSecretKey = GetFieldString(oData1.Tables(1).Rows(0)(0))
                 sUrlCariRuj = GetFieldString(oData1.Tables(2).Rows(0)(0))
             Else
                 sCpc = ""
-                sPrvId = ""
+                sSecretKey = ""
                 sUrlCariRuj = ""
                 BuatLog("Setting URL dll Belum Di Set..")
                 Exit Sub
@@ -78,43 +71,31 @@ Module Module1
 
             ''Tambahan untuk pencarian rujukan
             Dim tStamp As Integer = (DateTime.UtcNow - New DateTime(1970, 1, 1, 0, 0, 0)).TotalSeconds()
-            ' Signs the request with HMAC-SHA256 keyed by sPrvId over "consId&timestamp". The
+            ' Signs the request with HMAC-SHA256 keyed by sSecretKey over "consId&timestamp". The
             ' timestamp is whole seconds since 1970-01-01 UTC, rounded into an Integer. For
             ' example, cons id 1234 at 1500000000 gives the message "1234&1500000000".
-            Dim oCrypt As New HMACSHA256(Encoding.UTF8.GetBytes(sPrvId))
+            Dim oCrypt As New HMACSHA256(Encoding.UTF8.GetBytes(sSecretKey))
             Dim Hash() As Byte = oCrypt.ComputeHash(Encoding.UTF8.GetBytes(sCpc & "&" & tStamp.ToString))
 
             ''Sign
             Dim sSignature As String
             sSignature = Convert.ToBase64String(Hash)
-            Dim splID As String
-            Dim stimeSt As String
-            Dim spelSign As String
-
-            splID = sCpc
-            stimeSt = tStamp.ToString
-            spelSign = sSignature
-            Dim sUrl As String
             Dim sUrlUnica As String
-            Dim sNorm As String
-            sNorm = sRujukn
-            sUrl = sUrlCariRuj
             ' The URL is part of the format string, so a brace in it would be read as a format
-            ' item.
-            sUrlUnica = String.Format(Trim(sUrl) & "/{0}", sNorm)
+            ' item. The whole file text becomes the last URL segment, including any trailing line
+            ' break.
+            sUrlUnica = String.Format(Trim(sUrlCariRuj) & "/{0}", sRujukn)
             Dim myClientCaRuj = New WebClient
 
             ''add a request header
             Dim sResp As String
-            myClientCaRuj.Headers.Set("X-cons-id", splID)
+            myClientCaRuj.Headers.Set("X-cons-id", sCpc)
             ' This header must carry the same tStamp that was hashed above. A fresh timestamp here
             ' would not match the signature.
-            myClientCaRuj.Headers.Set("X-timestamp", stimeSt)
-            myClientCaRuj.Headers.Set("X-signature", spelSign)
+            myClientCaRuj.Headers.Set("X-timestamp", tStamp.ToString)
+            myClientCaRuj.Headers.Set("X-signature", sSignature)
             sResp = myClientCaRuj.DownloadString(New Uri(sUrlUnica))
-            Dim oJsonRuj As JObject = JObject.Parse(sResp.ToString())
-            Dim sOutRes As String
-            sOutRes = sResp.ToString()
+            Dim oJsonRuj As JObject = JObject.Parse(sResp)
             ' These are module-level fields, set before the body is parsed, so the Catch block can
             ' still report what the server said.
             ServerMessage = oJsonRuj("metaData")("message")
@@ -306,7 +287,7 @@ Module Module1
             ' stands in for the server code.
             If ServerCode = "" OrElse ServerCode = "200" Then
                 ServerCode = "..."
-                ServerMessage = ex.Message.ToString & vbCrLf & "Pastikan Anda Terhubung Dengan Internet dan Pastikan Anda Memasukkan Nomor Kartu Dengan Benar"
+                ServerMessage = ex.Message & vbCrLf & "Pastikan Anda Terhubung Dengan Internet dan Pastikan Anda Memasukkan Nomor Kartu Dengan Benar"
                 vRegEr(0) = ServerCode & "^" & ServerMessage
             Else
                 vRegEr(0) = ServerCode & "^" & ServerMessage
