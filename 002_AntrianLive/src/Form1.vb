@@ -72,9 +72,8 @@ Public Class Form1
             ' The timer stays off until the pass ends, including while the error box is open, so
             ' ticks cannot stack up further passes or message boxes.
             T1.Enabled = False
-            Dim Proses As New ClsConn.ClsConnSQL
-            ds = New DataSet
-            ds = Proses.Spd_Gen("spd_AntLIVE", Nothing)
+            Dim objConn As New ClsConn.ClsConnSQL
+            ds = objConn.Spd_Gen("spd_AntLIVE", Nothing)
 
             ' An empty result leaves the status table as it was.
             If ds.Tables(0).Rows.Count <> 0 Then
