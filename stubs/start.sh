@@ -1,7 +1,7 @@
 #!/usr/bin/env bash
 # Starts what the programs and tests need on this machine, each only if it is not running yet:
 # Debian's MariaDB on 127.0.0.1 (the MySQL server of AntrianLive and the database behind the SQL
-# Server stand-in), with the databases antrian (002_AntrianLive/src/status.sql) and simrs
+# Server stand-in), with the databases antrian (AntrianLive/src/status.sql) and simrs
 # (stubs/standin.sql); the SQL Server stand-in (tds-server.js); the referral service stand-in
 # (referral-server.js). `start.sh stop` stops what it started.
 # Settings: MYSQL_PORT (3306), TDS_PORT (1433), REF_PORT (8088), STANDIN_RUN (stubs/.run).
@@ -42,7 +42,7 @@ CREATE USER IF NOT EXISTS 'rs'@'127.0.0.1' IDENTIFIED BY 'rs';
 GRANT ALL ON antrian.* TO 'rs'@'localhost', 'rs'@'127.0.0.1';
 GRANT ALL ON simrs.* TO 'rs'@'localhost', 'rs'@'127.0.0.1';
 SQL
-sql antrian < "$here/../002_AntrianLive/src/status.sql"
+sql antrian < "$here/../AntrianLive/src/status.sql"
 { echo "SET @ref_port = $REF_PORT;"; cat "$here/standin.sql"; } | sql simrs
 
 [ -d "$here/node_modules" ] || npm ci --prefix "$here" --no-audit --no-fund
